@@ -66,6 +66,7 @@ Public Class TiffReader
             'We have been asked to render a page that doesn't exist!
             'Don't throw an exception - just assume caller knows what
             'he's doing and we'll consider the problem overcome...
+            sourceImage.Dispose()
             Exit Sub
         End If
 
@@ -89,6 +90,7 @@ Public Class TiffReader
             'And we're just going to assume that caller knows how to handle this
             'proper exception would return something other than 0 so that no further
             'action is taken by the caller.
+            sourceImage.Dispose()
             Exit Sub
         End If
 
