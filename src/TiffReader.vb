@@ -499,6 +499,6 @@ Public Class TiffReader
         ' This is computed in Long so the product cannot overflow. 23170 x 23170 x 4 =
         ' 2,147,395,600 passes, while 23171 x 23171 x 4 = 2,147,580,964 exceeds Integer.MaxValue
         ' and fails.
-        Return CLng(nWidth) * CLng(nHeight) * 4L <= CLng(Integer.MaxValue)
+        Return CLng(nWidth) * nHeight * 4L <= Integer.MaxValue
     End Function
 End Class
